@@ -125,7 +125,7 @@ Public Class frmMain
             Dim Shard As CShard = lstShard.SelectedItem
             Try
                 If File.Exists(Shard.Directory.FullName & "\" & Shard.Picture) Then
-                    pctLogo.Image = Image.FromFile(Shard.Directory.FullName & "\" & Shard.Picture)
+                    pctLogo.Image = Image.FromFile(Path.Combine(Shard.Directory.FullName, Shard.Picture))
                 End If
                 Application.DoEvents()
             Catch ex As Exception
@@ -353,13 +353,9 @@ Public Class frmMain
         End If
     End Sub
 
-    Private Sub frmMain_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
-        Application.Exit()
-    End Sub
-
     Private Sub mnuViewConfig_Click(sender As System.Object, e As System.EventArgs) Handles mnuViewConfig.Click
         Dim Shard As CShard = lstShard.SelectedItem
-        System.Diagnostics.Process.Start("notepad.exe", Shard.Directory.FullName & "\shard.cfg")
+        System.Diagnostics.Process.Start("notepad.exe", Path.Combine(Shard.Directory.FullName, "shard.cfg"))
     End Sub
 
     Private Sub mnuUninstall_Click(sender As System.Object, e As System.EventArgs) Handles mnuUninstall.Click
