@@ -94,7 +94,7 @@ Public Class frmAjoutServeur
                 StreamWriter.WriteLine("NAME=" & txtServeur.Text)
                 StreamWriter.WriteLine("")
                 StreamWriter.WriteLine("//Login du shard (Exemple : 127.0.0.1,2593)")
-                StreamWriter.WriteLine("LOGIN=LoginServer=" & txtLogin.Text)
+                StreamWriter.WriteLine("LOGIN=" & txtLogin.Text)
                 StreamWriter.WriteLine("")
                 StreamWriter.WriteLine("//Nom unique du serveur dans les fichiers de patch distant (Uniquement pour les patchs)")
                 StreamWriter.WriteLine("SERIAL=" & txtServeur.Text)
