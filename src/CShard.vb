@@ -567,21 +567,21 @@ Public Class CShard
 
             CVerdata.PatchVerdata(UoDir.FullName)
 
-            If Array.FindAll(CVerdata.VerdataData, Function(V) V.FileID = UltimaOnline.CVerdata.TFileID.Art) IsNot Nothing Then
+            If Array.Exists(CVerdata.VerdataData, Function(V) V.FileID = UltimaOnline.CVerdata.TFileID.Art) Then
                 RaiseEvent SysMessage(Me, New ShardEventArgs("Défragmentation du fichier art.mul..."))
                 UoClient.RebuildUoFile(UoClient.Path.FullName & "\artidx.mul", UoClient.Path.FullName & "\art.mul")
                 CopyToServerDir(New FileInfo(UoClient.Path.FullName & "\artidx.mul"), SrcDir, UoClient)
                 CopyToServerDir(New FileInfo(UoClient.Path.FullName & "\art.mul"), SrcDir, UoClient)
             End If
 
-            If Array.FindAll(CVerdata.VerdataData, Function(V) V.FileID = UltimaOnline.CVerdata.TFileID.GumpArt) IsNot Nothing Then
+            If Array.Exists(CVerdata.VerdataData, Function(V) V.FileID = UltimaOnline.CVerdata.TFileID.GumpArt) Then
                 RaiseEvent SysMessage(Me, New ShardEventArgs("Défragmentation du fichier gumpart.mul..."))
                 UoClient.RebuildUoFile(UoClient.Path.FullName & "\gumpidx.mul", UoClient.Path.FullName & "\gumpart.mul")
                 CopyToServerDir(New FileInfo(UoClient.Path.FullName & "\gumpidx.mul"), SrcDir, UoClient)
                 CopyToServerDir(New FileInfo(UoClient.Path.FullName & "\gumpart.mul"), SrcDir, UoClient)
             End If
 
-            If Array.FindAll(CVerdata.VerdataData, Function(V) V.FileID = UltimaOnline.CVerdata.TFileID.AnimMul) IsNot Nothing Then
+            If Array.Exists(CVerdata.VerdataData, Function(V) V.FileID = UltimaOnline.CVerdata.TFileID.AnimMul) Then
                 RaiseEvent SysMessage(Me, New ShardEventArgs("Défragmentation du fichier anim.mul..."))
                 UoClient.RebuildUoFile(UoClient.Path.FullName & "\anim.idx", UoClient.Path.FullName & "\anim.mul")
                 CopyToServerDir(New FileInfo(UoClient.Path.FullName & "\anim.idx"), SrcDir, UoClient)
