@@ -6,9 +6,7 @@ Public Class AddShardTests
             Directory.CreateDirectory(Source)
             Dim Marker As String = Path.Combine(Box.Root, "client.txt")
             Sandbox.WriteRecorder(Path.Combine(Source, "client.exe"), Marker)
-            Dim Target As String = Path.Combine(Application.StartupPath, "Nouveau")
-            Box.AddShard("Nouveau", "")
-            Directory.Delete(Target, True)
+            Dim Target As String = Box.Beside("Nouveau")
 
             Sandbox.OnWindowThread(Sub()
                                        Sandbox.Answer(Function(F)

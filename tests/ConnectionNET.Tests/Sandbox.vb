@@ -27,14 +27,21 @@ Public Class Sandbox : Implements IDisposable
     ''' A shard folder beside the program with its shard.cfg and files given as name, content.
     ''' </summary>
     Public Function AddShard(ByVal Name As String, ByVal Cfg As String, ParamArray Files() As String) As String
-        Dim Dir As String = Path.Combine(Application.StartupPath, Name)
-        xShardDirs.Add(Dir)
+        Dim Dir As String = Beside(Name)
         Directory.CreateDirectory(Dir)
         File.WriteAllText(Path.Combine(Dir, "shard.cfg"), Cfg)
         For I As Integer = 0 To Files.Length - 1 Step 2
             File.WriteAllText(Path.Combine(Dir, Files(I)), Files(I + 1))
         Next
         Return Dir
+    End Function
+
+    ''' <summary>
+    ''' A folder beside the program, removed afterwards.
+    ''' </summary>
+    Public Function Beside(ByVal Name As String) As String
+        xShardDirs.Add(Path.Combine(Application.StartupPath, Name))
+        Return xShardDirs.Last()
     End Function
 
     Public Function ClientFile(ByVal Name As String) As String
