@@ -90,30 +90,28 @@ Public Class Sandbox : Implements IDisposable
                       End Try
                       Done.Set()
                   End Sub)
-        If Not Done.Wait(120000) Then Throw New TimeoutException("The window thread is blocked (a message box?).")
+        If xBlocked OrElse Not Done.Wait(60000) Then
+            xBlocked = True
+            Throw New TimeoutException("The window thread is blocked (a message box?).")
+        End If
         If Failure IsNot Nothing Then Throw New Exception(Failure.Message, Failure)
     End Sub
 
     Private Shared ReadOnly xWork As New Concurrent.BlockingCollection(Of Action)
     Private Shared xWindowThread As Thread
+    Private Shared xBlocked As Boolean
 
     ''' <summary>
-    ''' Answers a modal window that the program opens: from a timer on the window thread, Act is
-    ''' given each open form until it returns True.
+    ''' Answers a modal window that the program opens: each time the window thread goes idle, Act
+    ''' is given each open form until it returns True.
     ''' </summary>
     Public Shared Sub Answer(ByVal Act As Func(Of Form, Boolean))
-        Dim Clock As New System.Windows.Forms.Timer With {.Interval = 200}
-        AddHandler Clock.Tick, Sub()
-                                   If Application.OpenForms.Cast(Of Form).ToList().Any(Function(F) F.Visible AndAlso Act(F)) Then Clock.Dispose()
-                               End Sub
-        xClock = Clock
-        Clock.Start()
+        Dim Check As EventHandler = Nothing
+        Check = Sub()
+                    If Application.OpenForms.Cast(Of Form).ToList().Any(Function(F) F.Visible AndAlso Act(F)) Then RemoveHandler Application.Idle, Check
+                End Sub
+        AddHandler Application.Idle, Check
     End Sub
-
-    ''' <summary>
-    ''' Keeps the answering timer from the garbage collector.
-    ''' </summary>
-    Private Shared xClock As System.Windows.Forms.Timer
 
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each Dir As String In xShardDirs.Append(Root)
