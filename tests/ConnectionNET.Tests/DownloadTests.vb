@@ -35,9 +35,7 @@ Public Class PatchServer : Implements IDisposable
     Public Sub Pack(ByVal Archive As String, ParamArray Files() As String)
         Dim Work As String = Path.Combine(Folder, Archive & ".d")
         Directory.CreateDirectory(Work)
-        For I As Integer = 0 To Files.Length - 1 Step 2
-            File.WriteAllText(Path.Combine(Work, Files(I)), Files(I + 1))
-        Next
+        Sandbox.WriteFiles(Work, Files)
         Dim Seven As New ProcessStartInfo("7z", "a -t7z ../" & Archive & " .") With {.WorkingDirectory = Work, .UseShellExecute = False, .RedirectStandardOutput = True}
         Process.Start(Seven).WaitForExit()
     End Sub

@@ -30,11 +30,18 @@ Public Class Sandbox : Implements IDisposable
         Dim Dir As String = Beside(Name)
         Directory.CreateDirectory(Dir)
         File.WriteAllText(Path.Combine(Dir, "shard.cfg"), Cfg)
+        WriteFiles(Dir, Files)
+        Return Dir
+    End Function
+
+    ''' <summary>
+    ''' Writes files given as name, content pairs into Dir.
+    ''' </summary>
+    Public Shared Sub WriteFiles(ByVal Dir As String, ByVal Files() As String)
         For I As Integer = 0 To Files.Length - 1 Step 2
             File.WriteAllText(Path.Combine(Dir, Files(I)), Files(I + 1))
         Next
-        Return Dir
-    End Function
+    End Sub
 
     ''' <summary>
     ''' A folder beside the program, removed afterwards.
