@@ -525,6 +525,7 @@ Public Class CShard
 
                     RaiseEvent SysMessage(Me, New ShardEventArgs("Copie de " & SrcFile.Name & " vers " & DestFile.Directory.FullName))
 
+                    If Not DestFile.Directory.Exists Then DestFile.Directory.Create()
                     File.Copy(SrcFile.FullName, DestFile.FullName, True)
                     File.SetLastWriteTime(DestFile.FullName, SrcFile.LastWriteTime)
                 Catch E As Exception

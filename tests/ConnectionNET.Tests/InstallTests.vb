@@ -90,8 +90,11 @@ Public Class InstallTests
             Dim Client As New CUltimaOnlineClient()
             Dim Shard As CShard = CShard.GetShards().Single()
             Dim SameTime As Date = File.GetLastWriteTime(Box.ClientFile("same.txt"))
+            Directory.CreateDirectory(Path.Combine(Dir, "sub"))
+            File.WriteAllText(Path.Combine(Dir, "sub", "p2b.txt"), "in sub")
 
-            Shard.Install(Client)
+            Sandbox.OnWindowThread(Sub() Shard.Install(Client))
+            Assert.Equal("in sub", File.ReadAllText(Box.ClientFile("sub/p2b.txt")))
             File.WriteAllText(Path.Combine(Dir, "art.mul"), "shard art 2")
             Shard.Update(Client, True)
 
@@ -101,6 +104,7 @@ Public Class InstallTests
             Shard.Uninstall(Client)
             Assert.Equal("original", File.ReadAllText(Box.ClientFile("art.mul")))
             Assert.Equal(SameTime, File.GetLastWriteTime(Box.ClientFile("same.txt")))
+            Assert.False(File.Exists(Box.ClientFile("sub/p2b.txt")))
         End Using
     End Sub
 
