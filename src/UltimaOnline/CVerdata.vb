@@ -134,6 +134,8 @@ Public Class CVerdata
     ''' <param name="oldPath">The path where the original verdata.mul is stored (need to grab mul patch)</param>
     ''' <param name="newPath">The path of the new verdata.mul file</param>
     Public Sub SaveAs(ByVal oldPath As String, ByVal newPath As String)
+        ' The new file starts as the original, which holds the count and the patch data.
+        IO.File.Copy(oldPath, newPath, True)
         Dim fFile As Integer = FreeFile()
         FileOpen(fFile, newPath, OpenMode.Binary, OpenAccess.Default, OpenShare.Default)
         Dim fPerBlock As CVerdata.TVerdataInfo

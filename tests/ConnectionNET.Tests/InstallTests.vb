@@ -129,6 +129,21 @@ Public Class InstallTests
     End Sub
 
     <Fact>
+    Public Sub SaveAsWritesTheChangedBlocksAndThePatchDataToANewFile()
+        Using Box As New Sandbox
+            File.WriteAllBytes(Box.ClientFile("verdata.mul"), Ints(1, 4, 1, 24, 2, 7).Concat({9, 8}).ToArray())
+            Dim NewPath As String = Path.Combine(Box.Root, "new.mul")
+            Dim Verdata As New CVerdata(New CUltimaOnlineClient(New DirectoryInfo(Box.ClientDir)))
+            Verdata.VerdataData(0).Index = 3
+
+            Verdata.SaveAs(Box.ClientFile("verdata.mul"), NewPath)
+
+            Assert.Equal(3, CVerdata.GetVerdataInfo(NewPath).Single().Index)
+            Assert.Equal(Ints(1, 4, 3, 24, 2, 7).Concat({9, 8}), File.ReadAllBytes(NewPath))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub InstallAppliesTheShardsVerdataAndRebuildsOnlyThePatchedFiles()
         Using Box As New Sandbox
             File.WriteAllBytes(Box.ClientFile("art.mul"), {0, 1, 2})
