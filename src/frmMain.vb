@@ -184,6 +184,7 @@ Public Class frmMain
     End Sub
 
     Private Sub cmdExecuter_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdExecuter.Click
+        If Not UltimaOnlineDirKnown() Then Exit Sub
         Dim Shard As CShard = lstShard.SelectedItem
         cmdExecuter.Enabled = False
         Me.Cursor = Cursors.WaitCursor
@@ -308,6 +309,7 @@ Public Class frmMain
     End Sub
 
     Private Sub mnuVerif_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuVerif.Click
+        If Not UltimaOnlineDirKnown() Then Exit Sub
         If lstShard.SelectedIndex >= 0 Then
             cmdExecuter.Enabled = False
             Dim Shard As CShard = lstShard.SelectedItem
@@ -353,12 +355,22 @@ Public Class frmMain
         End If
     End Sub
 
+    ''' <summary>
+    ''' After a No to the question at start, the client's folder stays unknown until it is given.
+    ''' </summary>
+    Private Function UltimaOnlineDirKnown() As Boolean
+        If DefaultClient.Path IsNot Nothing Then Return True
+        MsgBox("Le répertoire Ultima Online est inconnu. Indiquez-le par « Modification du répertoire Ultima Online ».", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly)
+        Return False
+    End Function
+
     Private Sub mnuViewConfig_Click(sender As System.Object, e As System.EventArgs) Handles mnuViewConfig.Click
         Dim Shard As CShard = lstShard.SelectedItem
         System.Diagnostics.Process.Start("notepad.exe", Path.Combine(Shard.Directory.FullName, "shard.cfg"))
     End Sub
 
     Private Sub mnuUninstall_Click(sender As System.Object, e As System.EventArgs) Handles mnuUninstall.Click
+        If Not UltimaOnlineDirKnown() Then Exit Sub
         Dim Shard As CShard = lstShard.SelectedItem
         Shard.Uninstall(DefaultClient)
         lstShard.SelectedIndex = -1

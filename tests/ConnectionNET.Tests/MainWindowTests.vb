@@ -25,15 +25,27 @@ Public Class MainWindowTests
     <Fact>
     Public Sub WithoutClientFolderTheStartAsksAndTheChosenFolderIsUsedFromThenOn()
         Using Box As New Sandbox(WithClient:=False)
+            Box.AddShard("ShardA", "[SHARD]")
+            Dim Answered As Integer = 0
+            Dim AnswerNo As Func(Of Form, Boolean) = Function(F)
+                                                         If F.GetType().Name <> "MessageBoxForm" Then Return False
+                                                         F.DialogResult = DialogResult.No
+                                                         Answered += 1
+                                                         Return True
+                                                     End Function
             Sandbox.OnWindowThread(Sub()
-                                       Sandbox.Answer(Function(F)
-                                                          If F.GetType().Name <> "MessageBoxForm" Then Return False
-                                                          F.DialogResult = DialogResult.No
-                                                          Return True
-                                                      End Function)
+                                       Sandbox.Answer(AnswerNo)
                                        Dim Main As New frmMain
                                        Main.Show()
                                        Assert.Contains("Impossible de trouvé le répertoire Ultima Online", Main.txtConsole.Text)
+                                       ' Exécuter, Vérification and Désinstallation tell that the folder is unknown.
+                                       Main.lstShard.SelectedIndex = 0
+                                       For Each Command As Object In {Main.cmdExecuter, Main.mnuVerif, Main.mnuUninstall}
+                                           Sandbox.Answer(AnswerNo)
+                                           Command.PerformClick()
+                                       Next
+                                       Assert.Equal(4, Answered)
+                                       Assert.False(Main.IsDisposed)
                                        Main.Close()
                                    End Sub)
 
