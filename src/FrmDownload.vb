@@ -212,6 +212,7 @@ Public Class FrmDownload
         TryDel()
 
         ProgressBar1.Value = 0
+        If Canceled Then Exit Sub
         DownloadPatch(xCurrentFile.Patch)
     End Sub
 

@@ -90,6 +90,46 @@ Public Class DownloadTests : Implements IClassFixture(Of PatchServer)
     End Sub
 
     <Fact>
+    Public Sub AnnulerWhileUnpackingStopsThePatch()
+        Dim Random(6000000) As Byte
+        Call New Random(1).NextBytes(Random)
+        Dim Big As String = Convert.ToBase64String(Random)
+        xServer.Pack("c1a.7z", "big.txt", Big)
+        xServer.Pack("c1b.7z", "second.txt", "second")
+        File.WriteAllText(Path.Combine(xServer.Folder, "server.cnx"), String.Join(vbCrLf,
+            "[cancel 1]", "FILE=" & xServer.Url & "/c1a.7z,c1a.7z", "FILE=" & xServer.Url & "/c1b.7z,c1b.7z"))
+
+        Using Box As New Sandbox
+            Dim Dir As String = Box.AddShard("ShardCancel", String.Join(vbCrLf, "[SHARD]", "SERIAL=cancel", "PATCHURL=" & xServer.Url, "[INTERNAL]", "VERSION=0"))
+
+            Sandbox.OnWindowThread(Sub()
+                                       Sandbox.Answer(Function(F)
+                                                          Dim Download As FrmDownload = TryCast(F, FrmDownload)
+                                                          If Download Is Nothing OrElse Not Download.txtConsole.Text.Contains("Décompression de big.txt") Then Return False
+                                                          Download.cmdAnnuler.PerformClick()
+                                                          Return True
+                                                      End Function)
+                                       Dim Main As New frmMain
+                                       Main.Show()
+                                       Main.lstShard.SelectedIndex = 0
+                                       ' Lets the unpacking end, and what would follow it run.
+                                       Dim Until As Date = Now.AddSeconds(10)
+                                       While Now < Until AndAlso Not (File.Exists(Path.Combine(Dir, "big.txt")) AndAlso New FileInfo(Path.Combine(Dir, "big.txt")).Length = Big.Length)
+                                           Application.DoEvents()
+                                       End While
+                                       Until = Now.AddSeconds(2)
+                                       While Now < Until
+                                           Application.DoEvents()
+                                       End While
+                                       Main.Close()
+                                   End Sub)
+
+            Assert.False(File.Exists(Path.Combine(Dir, "second.txt")))
+            Assert.Contains("VERSION=0", File.ReadAllLines(Path.Combine(Dir, "shard.cfg")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PatchListKeepsItsOwnSerialAndSkipsMissingVersions()
         File.WriteAllText(Path.Combine(xServer.Folder, "server.cnx"), String.Join(vbCrLf,
             "[list 1]", "VERSION=Un", "FILE=http://127.0.0.1/a.7z,a.7z",
