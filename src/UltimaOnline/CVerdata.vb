@@ -59,14 +59,14 @@ Public Class CVerdata
             Dim buffer(Length - 1) As Byte
             Dim FileIn As Integer = FreeFile()
             FileOpen(FileIn, mulPath, OpenMode.Binary, OpenAccess.Default, OpenShare.Default)
-            ' Seek and FileGet treat Lookup as a 1-based position, so Lookup 1 with Length 10
-            ' reads the first 10 bytes and needs a file of at least 10 bytes. CLng keeps Lookup +
+            ' Lookup is the 0-based offset of the data, as PatchVerdata reads it, and Seek counts
+            ' from 1, so Lookup 0 with Length 10 reads the first 10 bytes. CLng keeps Lookup +
             ' Length from overflowing Integer.
-            If Me.Lookup < 1 OrElse CLng(Me.Lookup) - 1 + Length > LOF(FileIn) Then
+            If Me.Lookup < 0 OrElse CLng(Me.Lookup) + Length > LOF(FileIn) Then
                 FileClose(FileIn)
                 Throw New InvalidDataException("The block lies outside the file.")
             End If
-            Seek(FileIn, Me.Lookup)
+            Seek(FileIn, Me.Lookup + 1)
             FileGet(FileIn, buffer)
             FileClose(FileIn)
             Return buffer
@@ -113,7 +113,7 @@ Public Class CVerdata
     ''' Saves the changes you've done to the verdata file.
     ''' </summary>
     Public Sub Save()
-        Dim UOClient As New CUltimaOnlineClient()
+        Dim UOClient As CUltimaOnlineClient = Me.UoClient
         If Not IO.File.Exists(UOClient.Path.FullName & "\verdata.mul") Then Exit Sub
         Dim fFile As Integer = FreeFile()
         FileOpen(fFile, UOClient.Path.FullName & "\verdata.mul", OpenMode.Binary, OpenAccess.Default, OpenShare.Default)
@@ -203,7 +203,7 @@ Public Class CVerdata
                 Case TFileID.Art : mul = "art.mul" : idx = "artidx.mul"
                 Case TFileID.AnimMul : mul = "anim.mul" : idx = "anim.idx"
                 Case TFileID.GumpArt : mul = "gumpart.mul" : idx = "gumpidx.mul"
-                Case TFileID.Statics : mul = "statics0.mul" : idx = "staidx0.idx"
+                Case TFileID.Statics : mul = "statics0.mul" : idx = "staidx0.mul"
                 Case TFileID.Skills : mul = "skills.mul" : idx = "skills.idx"
                 Case TFileID.TexMap : mul = "texmaps.mul" : idx = "texidx.mul"
                 Case TFileID.Multi : mul = "multi.mul" : idx = "multi.idx"
@@ -243,7 +243,7 @@ Public Class CVerdata
                 Case TFileID.Art : mul = "art.mul" : idx = "artidx.mul"
                 Case TFileID.AnimMul : mul = "anim.mul" : idx = "anim.idx"
                 Case TFileID.GumpArt : mul = "gumpart.mul" : idx = "gumpidx.mul"
-                Case TFileID.Statics : mul = "statics0.mul" : idx = "staidx0.idx"
+                Case TFileID.Statics : mul = "statics0.mul" : idx = "staidx0.mul"
                 Case TFileID.Skills : mul = "skills.mul" : idx = "skills.idx"
                 Case TFileID.TexMap : mul = "texmaps.mul" : idx = "texidx.mul"
                 Case TFileID.Multi : mul = "multi.mul" : idx = "multi.idx"

@@ -117,20 +117,25 @@ Public Class InstallTests
         Using Box As New Sandbox
             File.WriteAllBytes(Box.ClientFile("art.mul"), {1, 2, 3, 4})
             File.WriteAllBytes(Box.ClientFile("artidx.mul"), Ints(0, 4, 0, -1, 0, 0))
-            ' Three blocks: Art entry 1 (data at 64), Art entry 0 with data past the file's end, an unhandled file.
-            File.WriteAllBytes(Box.ClientFile("verdata.mul"), Ints(3, 4, 1, 64, 4, 7, 4, 0, 500, 4, 0, 99, 0, 64, 4, 0).Concat({9, 8, 7, 6}).ToArray())
+            File.WriteAllBytes(Box.ClientFile("statics0.mul"), {5})
+            File.WriteAllBytes(Box.ClientFile("staidx0.mul"), Ints(-1, 0, 0))
+            ' Four blocks: Art entry 1 (data at 84), Art entry 0 with data past the file's end, an unhandled file, Statics entry 0.
+            File.WriteAllBytes(Box.ClientFile("verdata.mul"), Ints(4, 4, 1, 84, 4, 7, 4, 0, 500, 4, 0, 99, 0, 84, 4, 0, 2, 0, 84, 4, 0).Concat({9, 8, 7, 6}).ToArray())
 
             Dim Verdata As New CVerdata(New CUltimaOnlineClient(New DirectoryInfo(Box.ClientDir)))
             Verdata.PatchVerdata(Box.ClientDir)
 
             Assert.Equal(New Byte() {1, 2, 3, 4, 9, 8, 7, 6}, File.ReadAllBytes(Box.ClientFile("art.mul")))
             Assert.Equal(Ints(0, 4, 0, 4, 4, 7), File.ReadAllBytes(Box.ClientFile("artidx.mul")))
+            Assert.Equal(New Byte() {5, 9, 8, 7, 6}, File.ReadAllBytes(Box.ClientFile("statics0.mul")))
+            Assert.Equal(Ints(1, 4, 0), File.ReadAllBytes(Box.ClientFile("staidx0.mul")))
+            Assert.Equal(New Byte() {9, 8, 7, 6}, Verdata.VerdataData(0).GetData(Box.ClientFile("verdata.mul")))
         End Using
     End Sub
 
     <Fact>
-    Public Sub SaveAsWritesTheChangedBlocksAndThePatchDataToANewFile()
-        Using Box As New Sandbox
+    Public Sub SaveAndSaveAsWriteTheChangedBlocksAndKeepThePatchData()
+        Using Box As New Sandbox(WithClient:=False)
             File.WriteAllBytes(Box.ClientFile("verdata.mul"), Ints(1, 4, 1, 24, 2, 7).Concat({9, 8}).ToArray())
             Dim NewPath As String = Path.Combine(Box.Root, "new.mul")
             Dim Verdata As New CVerdata(New CUltimaOnlineClient(New DirectoryInfo(Box.ClientDir)))
@@ -140,6 +145,8 @@ Public Class InstallTests
 
             Assert.Equal(3, CVerdata.GetVerdataInfo(NewPath).Single().Index)
             Assert.Equal(Ints(1, 4, 3, 24, 2, 7).Concat({9, 8}), File.ReadAllBytes(NewPath))
+            Verdata.Save()
+            Assert.Equal(File.ReadAllBytes(NewPath), File.ReadAllBytes(Box.ClientFile("verdata.mul")))
         End Using
     End Sub
 
