@@ -236,8 +236,8 @@ Public Class CShard
                         Continue For
                     End If
 
+                    Dim O As Integer = FreeFile()
                     Try
-                        Dim O As Integer = FreeFile()
                         FileOpen(O, ShardCfg.FullName, OpenMode.Input, OpenAccess.Default, OpenShare.Default)
                         Dim Line As String
                         Dim NewShard As CShard = New CShard
@@ -299,6 +299,7 @@ Public Class CShard
                         ReDim Preserve Shards(Shards.Length)
                         Shards(UBound(Shards)) = NewShard
                     Catch E As Exception
+                        FileClose(O)
                         MsgBox("Erreur lors de la lecture du fichier " & ShardCfg.FullName & ". Raison : " & E.Message)
                     End Try
                 End If
@@ -375,6 +376,7 @@ Public Class CShard
                 FileClose(O)
                 File.Delete(Application.StartupPath & "\server.cnx")
             Catch E As Exception
+                If O > 0 Then FileClose(O)
                 MsgBox(E.Message, MsgBoxStyle.Critical)
             End Try
         End If
@@ -442,8 +444,8 @@ Public Class CShard
     Private Sub RestoreTempFile(ByVal TmpFile As FileInfo, ByVal UoDir As DirectoryInfo, ByVal TempDir As DirectoryInfo)
         Dim UoFile As FileInfo = ConvertTmpFile_2_UoFile(TmpFile, TempDir, UoDir)
 
-        If Not TmpFile.Directory.Exists Then TmpFile.Directory.Create()
-        If Not TmpFile.Exists OrElse Not IsSameFile(UoFile, TmpFile) Then
+        If Not UoFile.Directory.Exists Then UoFile.Directory.Create()
+        If Not UoFile.Exists OrElse Not IsSameFile(UoFile, TmpFile) Then
             RaiseEvent SysMessage(Me, New ShardEventArgs("Restauration du fichier " & UoFile.Name & "..."))
 
             If UoFile.Exists Then UoFile.Delete()
@@ -454,7 +456,7 @@ Public Class CShard
 
     Private Sub RestoreTempDir(ByVal UoDir As DirectoryInfo, ByVal TempDir As DirectoryInfo)
         If TempDir.Exists Then
-            If TempDir.GetFiles().Length > 0 Then
+            If TempDir.GetFiles("*", SearchOption.AllDirectories).Length > 0 Then
                 Dim Files() As FileInfo = GetFilesListFromDirectory(TempDir, True)
                 Dim Ext As String
 

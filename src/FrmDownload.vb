@@ -146,7 +146,7 @@ Public Class FrmDownload
                 wEncours = True
             End If
         Catch ex As Exception
-            MsgBox("Une erreur est survenu pendant le téléchargement de la dernière version disponible du serveur " & Name & "." & _
+            MsgBox("Une erreur est survenu pendant le téléchargement de la dernière version disponible du serveur " & Shard.Name & "." & _
              vbCrLf & vbCrLf & _
              "Raison : " & ex.Message, MsgBoxStyle.Critical)
 
@@ -281,6 +281,8 @@ Public Class FrmDownload
             archive.BeginExtractArchive(Shard.Directory.FullName)
 
         Catch ex As Exception
+            If archive IsNot Nothing Then archive.Dispose()
+            archive = Nothing
             MsgBox(ex.Message, MsgBoxStyle.Critical)
         End Try
     End Sub

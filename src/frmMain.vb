@@ -125,7 +125,9 @@ Public Class frmMain
             Dim Shard As CShard = lstShard.SelectedItem
             Try
                 If File.Exists(Shard.Directory.FullName & "\" & Shard.Picture) Then
+                    Dim OldLogo As Image = pctLogo.Image
                     pctLogo.Image = Image.FromFile(Path.Combine(Shard.Directory.FullName, Shard.Picture))
+                    If OldLogo IsNot Nothing Then OldLogo.Dispose()
                 End If
                 Application.DoEvents()
             Catch ex As Exception
@@ -145,6 +147,7 @@ Public Class frmMain
                         oDownload.wbBrowser.Navigate(Shard.HtmtPatchUrl)
                     End If
                     oDownload.ShowDialog()
+                    oDownload.Dispose()
                     cmdExecuter.Enabled = True
                     mnuUninstall.Enabled = True
                     If Shard.WebSite <> "" Then
