@@ -456,8 +456,8 @@ Public Class CShard
 
     Private Sub RestoreTempDir(ByVal UoDir As DirectoryInfo, ByVal TempDir As DirectoryInfo)
         If TempDir.Exists Then
-            If TempDir.GetFiles("*", SearchOption.AllDirectories).Length > 0 Then
-                Dim Files() As FileInfo = GetFilesListFromDirectory(TempDir, True)
+            Dim Files() As FileInfo = GetFilesListFromDirectory(TempDir, True)
+            If Files.Length > 0 Then
                 Dim Ext As String
 
                 For Each F As FileInfo In Files
