@@ -140,6 +140,7 @@ Public Class frmMain
                 MsgBox("Une erreur est survenu pendant la tentative de vérification de la dernière version disponible du serveur " & Shard.Name & "." & vbNewLine & vbNewLine & "Raison : " & ex.Message, MsgBoxStyle.Critical)
             End Try
             If iShardVersion > Shard.Version Then
+                If Not UltimaOnlineDirKnown() Then Exit Sub
                 Try
                     Dim oDownload As New FrmDownload(Shard)
                     oDownload.frmParent = Me

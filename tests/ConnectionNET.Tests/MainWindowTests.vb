@@ -24,8 +24,10 @@ Public Class MainWindowTests
 
     <Fact>
     Public Sub WithoutClientFolderTheStartAsksAndTheChosenFolderIsUsedFromThenOn()
-        Using Box As New Sandbox(WithClient:=False)
-            Box.AddShard("ShardA", "[SHARD]")
+        Using Box As New Sandbox(WithClient:=False), Server As New PatchServer
+            File.WriteAllText(Path.Combine(Server.Folder, "server.cnx"), "[b 1]")
+            Box.AddShard("ShardA", "[SHARD]" & vbCrLf & "NAME=A")
+            Box.AddShard("ShardB", String.Join(vbCrLf, "[SHARD]", "NAME=B", "SERIAL=b", "PATCHURL=" & Server.Url))
             Dim Answered As Integer = 0
             Dim AnswerNo As Func(Of Form, Boolean) = Function(F)
                                                          If F.GetType().Name <> "MessageBoxForm" Then Return False
@@ -38,13 +40,15 @@ Public Class MainWindowTests
                                        Dim Main As New frmMain
                                        Main.Show()
                                        Assert.Contains("Impossible de trouvé le répertoire Ultima Online", Main.txtConsole.Text)
-                                       ' Exécuter, Vérification and Désinstallation tell that the folder is unknown.
-                                       Main.lstShard.SelectedIndex = 0
+                                       ' B's newer patch, then Exécuter, Vérification and Désinstallation tell that the folder is unknown.
+                                       Sandbox.Answer(AnswerNo)
+                                       Main.lstShard.SelectedIndex = Main.lstShard.FindStringExact("B")
+                                       Main.lstShard.SelectedIndex = Main.lstShard.FindStringExact("A")
                                        For Each Command As Object In {Main.cmdExecuter, Main.mnuVerif, Main.mnuUninstall}
                                            Sandbox.Answer(AnswerNo)
                                            Command.PerformClick()
                                        Next
-                                       Assert.Equal(4, Answered)
+                                       Assert.Equal(5, Answered)
                                        Assert.False(Main.IsDisposed)
                                        Main.Close()
                                    End Sub)
