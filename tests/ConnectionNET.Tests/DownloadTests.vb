@@ -53,6 +53,18 @@ Public Class DownloadTests : Implements IClassFixture(Of PatchServer)
         xServer = Server
     End Sub
 
+    ''' <summary>
+    ''' Presses a button of the download window once its console shows Text.
+    ''' </summary>
+    Private Shared Sub PressOnceShown(ByVal Text As String, ByVal Press As Func(Of FrmDownload, Button))
+        Sandbox.Answer(Function(F)
+                           Dim Download As FrmDownload = TryCast(F, FrmDownload)
+                           If Download Is Nothing OrElse Not Download.txtConsole.Text.Contains(Text) Then Return False
+                           Press(Download).PerformClick()
+                           Return True
+                       End Function)
+    End Sub
+
     <Fact>
     Public Sub SelectingAShardWithNewerPatchesDownloadsUnpacksAndInstallsThem()
         xServer.Pack("p1a.7z", "art.mul", "patched art")
@@ -68,12 +80,7 @@ Public Class DownloadTests : Implements IClassFixture(Of PatchServer)
             File.WriteAllText(Box.ClientFile("art.mul"), "original")
 
             Sandbox.OnWindowThread(Sub()
-                                       Sandbox.Answer(Function(F)
-                                                          Dim Download As FrmDownload = TryCast(F, FrmDownload)
-                                                          If Download Is Nothing OrElse Not Download.txtConsole.Text.Contains("Terminé !") Then Return False
-                                                          Download.cmdOK.PerformClick()
-                                                          Return True
-                                                      End Function)
+                                       PressOnceShown("Terminé !", Function(D) D.cmdOK)
                                        Dim Main As New frmMain
                                        Main.Show()
                                        Main.lstShard.SelectedIndex = 0
@@ -103,12 +110,7 @@ Public Class DownloadTests : Implements IClassFixture(Of PatchServer)
             Dim Dir As String = Box.AddShard("ShardCancel", String.Join(vbCrLf, "[SHARD]", "SERIAL=cancel", "PATCHURL=" & xServer.Url, "[INTERNAL]", "VERSION=0"))
 
             Sandbox.OnWindowThread(Sub()
-                                       Sandbox.Answer(Function(F)
-                                                          Dim Download As FrmDownload = TryCast(F, FrmDownload)
-                                                          If Download Is Nothing OrElse Not Download.txtConsole.Text.Contains("Décompression de big.txt") Then Return False
-                                                          Download.cmdAnnuler.PerformClick()
-                                                          Return True
-                                                      End Function)
+                                       PressOnceShown("Décompression de big.txt", Function(D) D.cmdAnnuler)
                                        Dim Main As New frmMain
                                        Main.Show()
                                        Main.lstShard.SelectedIndex = 0

@@ -13,16 +13,6 @@ Public Class InstallTests
         Return Dir
     End Function
 
-    Private Shared Sub WithMain(ByVal Act As Action(Of frmMain))
-        Sandbox.OnWindowThread(Sub()
-                                   Dim Main As New frmMain
-                                   Main.Show()
-                                   Main.lstShard.SelectedIndex = 0
-                                   Act(Main)
-                                   If Not Main.IsDisposed Then Main.Close()
-                               End Sub)
-    End Sub
-
     <Fact>
     Public Sub ExecuteInstallsWritesLoginAndUoCfgStartsTheClientAndQuits()
         Using Box As New Sandbox
@@ -32,10 +22,10 @@ Public Class InstallTests
             Sandbox.WriteRecorder(Box.ClientFile("client.exe"), Marker)
             Dim Closed As Boolean
 
-            WithMain(Sub(Main)
-                         Main.cmdExecuter.PerformClick()
-                         Closed = Main.IsDisposed
-                     End Sub)
+            Sandbox.WithMain(Sub(Main)
+                                 Main.cmdExecuter.PerformClick()
+                                 Closed = Main.IsDisposed
+                             End Sub)
             Sandbox.WaitFor(Marker)
 
             Assert.True(Closed)
@@ -53,13 +43,13 @@ Public Class InstallTests
     Public Sub VerificationInstallsTheSelectedShardAgain()
         Using Box As New Sandbox
             NewShard(Box)
-            WithMain(Sub(Main) Main.mnuVerif.PerformClick())
+            Sandbox.WithMain(Sub(Main) Main.mnuVerif.PerformClick())
             File.WriteAllText(Box.ClientFile("art.mul"), "damaged")
 
-            WithMain(Sub(Main)
-                         Main.mnuVerif.PerformClick()
-                         Assert.Contains("Vérification des fichiers terminé !", Main.txtConsole.Text)
-                     End Sub)
+            Sandbox.WithMain(Sub(Main)
+                                 Main.mnuVerif.PerformClick()
+                                 Assert.Contains("Vérification des fichiers terminé !", Main.txtConsole.Text)
+                             End Sub)
 
             Assert.Equal("shard art", File.ReadAllText(Box.ClientFile("art.mul")))
             Assert.Equal("original", File.ReadAllText(Box.ClientFile("Temp/art.mul")))
@@ -70,12 +60,12 @@ Public Class InstallTests
     Public Sub UninstallRestoresTheOriginalsAndForgetsTheShard()
         Using Box As New Sandbox
             NewShard(Box)
-            WithMain(Sub(Main) Main.mnuVerif.PerformClick())
+            Sandbox.WithMain(Sub(Main) Main.mnuVerif.PerformClick())
 
-            WithMain(Sub(Main)
-                         Main.mnuUninstall.PerformClick()
-                         Assert.Equal(-1, Main.lstShard.SelectedIndex)
-                     End Sub)
+            Sandbox.WithMain(Sub(Main)
+                                 Main.mnuUninstall.PerformClick()
+                                 Assert.Equal(-1, Main.lstShard.SelectedIndex)
+                             End Sub)
 
             Assert.Equal("original", File.ReadAllText(Box.ClientFile("art.mul")))
             Assert.False(File.Exists(Box.ClientFile("added.txt")))

@@ -67,14 +67,10 @@ Public Class MainWindowTests
                 Logo.Save(Path.Combine(Dir, "logo.png"), Imaging.ImageFormat.Png)
             End Using
 
-            Sandbox.OnWindowThread(Sub()
-                                       Dim Main As New frmMain
-                                       Main.Show()
-                                       Main.lstShard.SelectedIndex = 0
-                                       Assert.Equal(New Size(40, 20), Main.pctLogo.Image.Size)
-                                       Assert.True(Main.cmdExecuter.Enabled AndAlso Main.cmdSiteWeb.Enabled AndAlso Main.mnuViewConfig.Enabled)
-                                       Main.Close()
-                                   End Sub)
+            Sandbox.WithMain(Sub(Main)
+                                 Assert.Equal(New Size(40, 20), Main.pctLogo.Image.Size)
+                                 Assert.True(Main.cmdExecuter.Enabled AndAlso Main.cmdSiteWeb.Enabled AndAlso Main.mnuViewConfig.Enabled)
+                             End Sub)
         End Using
     End Sub
 
@@ -88,13 +84,7 @@ Public Class MainWindowTests
             Environment.SetEnvironmentVariable("PATH", Box.Root & ":" & OldPath)
 
             Try
-                Sandbox.OnWindowThread(Sub()
-                                           Dim Main As New frmMain
-                                           Main.Show()
-                                           Main.lstShard.SelectedIndex = 0
-                                           Main.mnuViewConfig.PerformClick()
-                                           Main.Close()
-                                       End Sub)
+                Sandbox.WithMain(Sub(Main) Main.mnuViewConfig.PerformClick())
                 Sandbox.WaitFor(Marker)
             Finally
                 Environment.SetEnvironmentVariable("PATH", OldPath)

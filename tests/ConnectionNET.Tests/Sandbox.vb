@@ -104,6 +104,19 @@ Public Class Sandbox : Implements IDisposable
         If Failure IsNot Nothing Then Throw New Exception(Failure.Message, Failure)
     End Sub
 
+    ''' <summary>
+    ''' On the window thread, opens the main window, selects its first shard and hands it to Act.
+    ''' </summary>
+    Public Shared Sub WithMain(ByVal Act As Action(Of frmMain))
+        OnWindowThread(Sub()
+                           Dim Main As New frmMain
+                           Main.Show()
+                           Main.lstShard.SelectedIndex = 0
+                           Act(Main)
+                           If Not Main.IsDisposed Then Main.Close()
+                       End Sub)
+    End Sub
+
     Private Shared ReadOnly xWork As New Concurrent.BlockingCollection(Of Action)
     Private Shared xWindowThread As Thread
     Private Shared xBlocked As Boolean
