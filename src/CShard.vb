@@ -62,7 +62,7 @@ Public Class CShard
         End Set
     End Property
 
-    Public Property HtmtPatchUrl As String
+    Public Property HtmlPatchUrl As String
         Get
             Return xHtmlPatchUrl
         End Get

@@ -144,8 +144,8 @@ Public Class frmMain
                 Try
                     Dim oDownload As New FrmDownload(Shard)
                     oDownload.frmParent = Me
-                    If Shard.HtmtPatchUrl <> "" Then
-                        oDownload.wbBrowser.Navigate(Shard.HtmtPatchUrl)
+                    If Shard.HtmlPatchUrl <> "" Then
+                        oDownload.wbBrowser.Navigate(Shard.HtmlPatchUrl)
                     End If
                     oDownload.ShowDialog()
                     oDownload.Dispose()

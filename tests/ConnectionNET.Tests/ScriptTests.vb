@@ -27,7 +27,7 @@ Public Class ScriptTests
             Dim Shard As CShard = CShard.GetShards().Single()
 
             Assert.Equal({"Shard A", "127.0.0.1,2600", "game.exe", "http://127.0.0.1:1/p", "serial", "logo.png", "www.example.org", "http://127.0.0.1:1/notes"},
-                         {Shard.Name, Shard.Login, Shard.Client, Shard.PatchUrl, Shard.Serial, Shard.Picture, Shard.WebSite, Shard.HtmtPatchUrl})
+                         {Shard.Name, Shard.Login, Shard.Client, Shard.PatchUrl, Shard.Serial, Shard.Picture, Shard.WebSite, Shard.HtmlPatchUrl})
             Assert.True(Shard.PatchVerdata)
             Assert.Equal(4, Shard.Version)
             Assert.Equal({"WindowMode=on", "; ligne"}, Shard.UoCfgItems)
