@@ -17,7 +17,7 @@ Partial Class frmMain
     Friend WithEvents MainMenu1 As System.Windows.Forms.MainMenu
     Friend WithEvents MenuItem1 As System.Windows.Forms.MenuItem
     Friend WithEvents MenuItem2 As System.Windows.Forms.MenuItem
-    Friend WithEvents frmAbout As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuAbout As System.Windows.Forms.MenuItem
     Friend WithEvents mnuClose As System.Windows.Forms.MenuItem
     Friend WithEvents Label1 As System.Windows.Forms.Label
     Friend WithEvents lstShard As System.Windows.Forms.ListBox
@@ -54,7 +54,7 @@ Partial Class frmMain
         Me.mnuViewConfig = New System.Windows.Forms.MenuItem
         Me.mnuUninstall = New System.Windows.Forms.MenuItem
         Me.MenuItem2 = New System.Windows.Forms.MenuItem
-        Me.frmAbout = New System.Windows.Forms.MenuItem
+        Me.mnuAbout = New System.Windows.Forms.MenuItem
         Me.Label1 = New System.Windows.Forms.Label
         Me.lblVersion = New System.Windows.Forms.Label
         Me.pctLogo = New System.Windows.Forms.PictureBox
@@ -121,13 +121,13 @@ Partial Class frmMain
         'MenuItem2
         '
         Me.MenuItem2.Index = 2
-        Me.MenuItem2.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.frmAbout})
+        Me.MenuItem2.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.mnuAbout})
         Me.MenuItem2.Text = "&Aide"
         '
-        'frmAbout
+        'mnuAbout
         '
-        Me.frmAbout.Index = 0
-        Me.frmAbout.Text = "&À propos de Connection"
+        Me.mnuAbout.Index = 0
+        Me.mnuAbout.Text = "&À propos de Connection"
         '
         'Label1
         '

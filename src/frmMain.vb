@@ -325,7 +325,7 @@ Public Class frmMain
         End If
     End Sub
 
-    Private Sub frmAbout_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles frmAbout.Click
+    Private Sub mnuAbout_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuAbout.Click
         System.Diagnostics.Process.Start("http://www.miratix.net/")
     End Sub
 
