@@ -105,8 +105,6 @@ Public Class frmMain
             lstShard.Items.Add(Server)
         Next
         lstShard.EndUpdate()
-        Dim oConfig As New CConnectionConfig
-        Dim sInstalledServerPath As String = oConfig.InstalledServerPath
 
     End Sub
 
@@ -216,9 +214,9 @@ Public Class frmMain
 
     Private Sub StartApp(ByVal ExeFilePath As FileInfo)
 
-        Dim Is8 As Single = GetWindowsVersion()
+        Dim WindowsVersion As Single = GetWindowsVersion()
         Dim IsXPCompatibility As Boolean = False
-        If Is8 >= 6.2F AndAlso Is8 < 6.3 Then ' Windows 8...
+        If WindowsVersion >= 6.2F AndAlso WindowsVersion < 6.3 Then ' Windows 8...
             IsXPCompatibility = True
             Try
                 ' Run as XP SP3 in windows 8
@@ -260,12 +258,9 @@ Public Class frmMain
             If Shard.UoCfgItems.Count > 0 Then
                 Dim items As New ArrayList
                 Dim intFileName As Integer = FreeFile()
-                Dim sEnteteCrypt As String = ""
                 FileOpen(intFileName, DefaultClient.Path.FullName & "\uo.cfg", OpenMode.Input, OpenAccess.Read, OpenShare.Shared, -1)
                 While Not EOF(intFileName)
-                    sEnteteCrypt = ""
-                    sEnteteCrypt = LineInput(intFileName).Trim
-                    items.Add(sEnteteCrypt)
+                    items.Add(LineInput(intFileName).Trim)
                 End While
                 FileClose(intFileName)
                 Dim bItemsModified As Boolean = False
