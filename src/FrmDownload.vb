@@ -58,18 +58,18 @@ Public Class FrmDownload
     End Sub
 
     Private Sub DownloadPatch(ByVal Patch As CPatch)
-        Dim i, xCurrentFileIndex As Integer
-        xCurrentFileIndex = -1
+        Dim i, wCurrentFileIndex As Integer
+        wCurrentFileIndex = -1
         i = 0
         For Each wPatchFile As CPatchFile In Patch.Files
             If wPatchFile Is xCurrentFile Then
                 'On retient l'index du fichier du patch courant
-                xCurrentFileIndex = i
+                wCurrentFileIndex = i
             End If
             i += 1
         Next
 
-        If i = -1 OrElse xCurrentFileIndex = Patch.Files.Count - 1 Then
+        If i = -1 OrElse wCurrentFileIndex = Patch.Files.Count - 1 Then
             'Plus de fichier à télécharger pour ce patch, patch suivant
             xCurrentFile = Nothing
             xShard.Version = Patch.Version
@@ -77,7 +77,7 @@ Public Class FrmDownload
             DownloadNextPatch()
         Else
             'Fichier suivant du patch courant
-            xCurrentFile = Patch.Files.Item(xCurrentFileIndex + 1)
+            xCurrentFile = Patch.Files.Item(wCurrentFileIndex + 1)
             DownloadFile(xCurrentFile)
         End If
 
@@ -105,7 +105,7 @@ Public Class FrmDownload
         Dim wLastV As Integer = wSaveV
 
         If Not wPatch Is Nothing Then
-            AddMessage("" & vbCrLf & "-= " & wPatch.VersionName & " =-")
+            AddMessage(vbCrLf & "-= " & wPatch.VersionName & " =-")
             DownloadPatch(wPatch)
         End If
 
@@ -118,7 +118,7 @@ Public Class FrmDownload
 
             AddMessage("------------------------------")
             AddMessage("Mise à jour des fichiers vers votre répertoire Ultima Online...")
-            Dim wUO As New NET.UltimaOnline.CUltimaOnlineClient
+            Dim wUO As New UltimaOnline.CUltimaOnlineClient
             Dim wConnectionConfig As New CConnectionConfig
             Dim wInstalledServerPath As String = wConnectionConfig.InstalledServerPath
             If wInstalledServerPath Is Nothing Then wInstalledServerPath = ""
@@ -307,16 +307,10 @@ Public Class FrmDownload
 
     Private Sub _WebClient_DownloadProgressChanged(ByVal sender As Object, ByVal e As DownloadProgressChangedEventArgs) Handles _WebClient.DownloadProgressChanged
         If e.TotalBytesToReceive > 0 Then
-            Dim fileSize As Integer
+            ProgressBar1.Maximum = ProgressBar1.Width
+            ProgressBar1.Value = CInt(e.BytesReceived / e.TotalBytesToReceive * ProgressBar1.Maximum)
 
-            'No cross threading here
-            fileSize = ProgressBar1.Width
-            ProgressBar1.Maximum = ProgressBar1.Width()
-            ProgressBar1.Value = CInt(e.BytesReceived / e.TotalBytesToReceive * fileSize)
-
-            Dim tempMsg As String = ""
-
-            tempMsg = " " & format_filesize(e.BytesReceived) & " of " & format_filesize(e.TotalBytesToReceive)
+            Dim tempMsg As String = " " & format_filesize(e.BytesReceived) & " of " & format_filesize(e.TotalBytesToReceive)
 
             If tempMsg <> lblProgress.Text Then
                 lblProgress.Text = tempMsg
