@@ -39,7 +39,7 @@ Public Class CUltimaOnlineClient
         ' This call also sets xIsKingdomReborn, so the edition is known once construction ends.
         Dim DefaultUoPath As String = GetDefaultUoPath()
         If (DefaultUoPath <> "") Then
-            xPath = New DirectoryInfo(GetDefaultUoPath())
+            xPath = New DirectoryInfo(DefaultUoPath)
         End If
 
     End Sub
@@ -184,57 +184,57 @@ Public Class CUltimaOnlineClient
         Dim idxfile As System.IO.FileInfo = New System.IO.FileInfo(sourceidx)
 
         Dim mulfs As FileStream = New System.IO.FileStream(sourcemul, System.IO.FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
-        Dim fs2 As FileStream = New System.IO.FileStream(sourcemul + "_2", System.IO.FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite)
+        Dim newmulfs As FileStream = New System.IO.FileStream(sourcemul + "_2", System.IO.FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite)
 
         Dim idxfs As FileStream = New System.IO.FileStream(sourceidx, System.IO.FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
 
-        Dim mulbr As BinaryReader = New System.IO.BinaryReader(idxfs)
-        Dim mulbw As BinaryWriter = New System.IO.BinaryWriter(idxfs)
+        Dim idxbr As BinaryReader = New System.IO.BinaryReader(idxfs)
+        Dim idxbw As BinaryWriter = New System.IO.BinaryWriter(idxfs)
 
-        Dim mulbw2 As BinaryWriter = New System.IO.BinaryWriter(fs2)
+        Dim newmulbw As BinaryWriter = New System.IO.BinaryWriter(newmulfs)
 
-        Dim reader2 As BinaryReader = New System.IO.BinaryReader(mulfs)
+        Dim mulbr As BinaryReader = New System.IO.BinaryReader(mulfs)
 
         Dim Ipos As Integer
         Dim Ilen As Integer
         Dim Iextra As Integer
 
-        mulbw2.Seek(0, SeekOrigin.Begin)
+        newmulbw.Seek(0, SeekOrigin.Begin)
 
         ' Each index entry is 12 bytes: offset, length, extra, as Int32. Trailing bytes short of a
         ' full entry are skipped.
         For i As Integer = 0 To CInt((idxfs.Length \ 12) - 1)
             idxfs.Seek((i * 12), SeekOrigin.Begin)
-            Ipos = mulbr.ReadInt32
-            Ilen = mulbr.ReadInt32
-            Iextra = mulbr.ReadInt32
+            Ipos = idxbr.ReadInt32
+            Ilen = idxbr.ReadInt32
+            Iextra = idxbr.ReadInt32
             ' An offset of -1 marks an empty entry; it is left unchanged and no data is copied.
             If (Ipos <> -1) Then
                 Dim data As Byte()
 
                 mulfs.Seek(Ipos, SeekOrigin.Begin)
-                data = reader2.ReadBytes(Ilen)
+                data = mulbr.ReadBytes(Ilen)
 
                 ' Reading the entry moved the stream 12 bytes on, so seek back to overwrite it in
                 ' place.
                 idxfs.Seek(i * 12, SeekOrigin.Begin)
                 ' The new offset is taken before the data is written, so this must stay ahead of
-                ' mulbw2.Write.
-                mulbw.Write(CInt(fs2.Position))
-                mulbw.Write(Ilen)
-                mulbw.Write(Iextra)
+                ' newmulbw.Write.
+                idxbw.Write(CInt(newmulfs.Position))
+                idxbw.Write(Ilen)
+                idxbw.Write(Iextra)
 
-                mulbw2.Write(data)
+                newmulbw.Write(data)
             End If
         Next
         ' All streams must be closed before the data file can be deleted and replaced.
         mulfs.Close()
         idxfs.Close()
-        fs2.Close()
+        newmulfs.Close()
         outfile.Delete()
         ' RenameFile takes a bare name, so the copy keeps its folder and takes the data file's
         ' name.
-        My.Computer.FileSystem.RenameFile(fs2.Name, outfile.Name)
+        My.Computer.FileSystem.RenameFile(newmulfs.Name, outfile.Name)
 
     End Sub
 
