@@ -98,15 +98,15 @@ Public Class CVerdata
     ''' Based on the verdata.mul file, obtains all art objects handled by this file.
     ''' </summary>
     Public Function GetHandledArt() As List(Of Integer)
-        Dim HandledArty As New List(Of Integer)
+        Dim HandledArt As New List(Of Integer)
         For Each vBlock As TVerdataInfo In Me.VerdataData
             If vBlock.FileID = CVerdata.TFileID.Art Then
                 ' An Art block with Index &H4005 gives 5. An index below &H4000 gives a negative
                 ' number.
-                HandledArty.Add(vBlock.Index - &H4000) ' 0x4000 (16384)
+                HandledArt.Add(vBlock.Index - &H4000) ' 0x4000 (16384)
             End If
         Next vBlock
-        Return HandledArty
+        Return HandledArt
     End Function
 
     ''' <summary>
@@ -155,31 +155,29 @@ Public Class CVerdata
     Public Shared Function GetVerdataInfo(ByVal verdataPath As String) As TVerdataInfo()
 
         Dim VerdataBlocks As Integer
-        ' holds the bytes used for constanst in Get statements
-        Dim bytesHolder As Integer
+        Dim blockIndex As Integer
 
-        Dim verdataZLBfile As Integer = FreeFile()
-        FileOpen(verdataZLBfile, verdataPath, OpenMode.Binary, OpenAccess.Default, OpenShare.Default)
+        Dim verdataFile As Integer = FreeFile()
+        FileOpen(verdataFile, verdataPath, OpenMode.Binary, OpenAccess.Default, OpenShare.Default)
 
         ' How many files were patched
-        FileGet(verdataZLBfile, VerdataBlocks)
+        FileGet(verdataFile, VerdataBlocks)
         ' Caps the count at what the file can hold: a 104-byte file gives (104 - 4) \ 20 = 5
         ' blocks. A negative count becomes 0, which gives an empty array.
-        Dim maxBlocks As Long = Math.Max(0L, (LOF(verdataZLBfile) - 4) \ 20)
+        Dim maxBlocks As Long = Math.Max(0L, (LOF(verdataFile) - 4) \ 20)
         If VerdataBlocks < 0 Then VerdataBlocks = 0
         If VerdataBlocks > maxBlocks Then VerdataBlocks = CInt(maxBlocks)
 
 
-        ' For now we'll be just reading the Verdata.ZLB
         Dim retData(VerdataBlocks - 1) As TVerdataInfo
 
-        ' Gets the data from verdata.zlb and put's it into retData
-        For bytesHolder = 0 To (VerdataBlocks - 1)
+        ' Gets the data from verdata.mul and puts it into retData
+        For blockIndex = 0 To (VerdataBlocks - 1)
             ' Get the data
-            FileGet(verdataZLBfile, retData(bytesHolder))
+            FileGet(verdataFile, retData(blockIndex))
         Next
 
-        FileClose(verdataZLBfile)
+        FileClose(verdataFile)
 
         ' Return the array with all the data
         Return retData
@@ -269,7 +267,7 @@ Public Class CVerdata
                 Dim data() As Byte = verdataReader.ReadBytes(VerdataBlock.Length)
                 ' The position is taken before the data is written, so it is the start of the
                 ' appended block. Writing the data first would point the entry past it.
-                idxFileWrite.Write(CType(mulFile.Position, Int32)) ' Write the length of the file
+                idxFileWrite.Write(CType(mulFile.Position, Int32)) ' Write where the data starts
                 idxFileWrite.Write(VerdataBlock.Length) ' How many bytes to read (all file)
                 idxFileWrite.Write(VerdataBlock.Extra) ' Write extra (usually "-1")
                 mulFileWrite.Write(data) ' Write to mul
@@ -292,42 +290,42 @@ Public Class CVerdata
 
     Public Sub New(ByVal UltimaOnlineClient As CUltimaOnlineClient)
         Me.xUoClient = UltimaOnlineClient
-        ' Must be set before LoadVerdata, which reads bFile.
-        Me.bFile = New FileInfo(UltimaOnlineClient.Path.FullName + "\verdata.mul")
+        ' Must be set before LoadVerdata, which reads xFile.
+        Me.xFile = New FileInfo(UltimaOnlineClient.Path.FullName + "\verdata.mul")
         LoadVerdata()
     End Sub
 
-    Private bFile As FileInfo
+    Private xFile As FileInfo
     ReadOnly Property File() As FileInfo
         Get
-            Return bFile
+            Return xFile
         End Get
     End Property
 
     Private Sub LoadVerdata()
-        If Not IO.File.Exists(Me.bFile.FullName) Then Exit Sub
+        If Not IO.File.Exists(Me.xFile.FullName) Then Exit Sub
         Dim VerdataBlocks As Integer ' How many files were patched
-        Dim bytesHolder As Integer
-        Dim verdataZLBfile As Integer = FreeFile()
-        FileOpen(verdataZLBfile, Me.bFile.FullName, OpenMode.Binary, OpenAccess.Default, OpenShare.Default)
-        FileGet(verdataZLBfile, VerdataBlocks)
+        Dim blockIndex As Integer
+        Dim verdataFile As Integer = FreeFile()
+        FileOpen(verdataFile, Me.xFile.FullName, OpenMode.Binary, OpenAccess.Default, OpenShare.Default)
+        FileGet(verdataFile, VerdataBlocks)
         ' Same clamp as GetVerdataInfo, so a short or corrupt header never reads past the end of
         ' the file.
-        Dim maxBlocks As Long = Math.Max(0L, (LOF(verdataZLBfile) - 4) \ 20)
+        Dim maxBlocks As Long = Math.Max(0L, (LOF(verdataFile) - 4) \ 20)
         If VerdataBlocks < 0 Then VerdataBlocks = 0
         If VerdataBlocks > maxBlocks Then VerdataBlocks = CInt(maxBlocks)
         ' A count of 0 gives an empty array.
         ReDim Preserve Me.VerdataData(VerdataBlocks - 1)
         Dim tmpVInfoHolder As CVerdata.TVerdataInfo
-        ' Gets the data from verdata.zlb and put's it into VerdataData
-        For bytesHolder = 0 To (VerdataBlocks - 1)
+        ' Gets the data from verdata.mul and puts it into VerdataData
+        For blockIndex = 0 To (VerdataBlocks - 1)
             ' Get the data
             tmpVInfoHolder = New CVerdata.TVerdataInfo
-            FileGet(verdataZLBfile, tmpVInfoHolder)
+            FileGet(verdataFile, tmpVInfoHolder)
             ' Add data to the verdata array
-            Me.VerdataData(bytesHolder) = tmpVInfoHolder
+            Me.VerdataData(blockIndex) = tmpVInfoHolder
         Next
-        FileClose(verdataZLBfile)
+        FileClose(verdataFile)
     End Sub
 
 End Class
