@@ -1,8 +1,5 @@
 Imports System.IO
-Imports System.Net
-Imports System.Runtime.CompilerServices
 Imports System.Security.Cryptography
-Imports SevenZip
 
 Public Class CShard
 
@@ -157,7 +154,7 @@ Public Class CShard
     Private xDirectory As DirectoryInfo
     Private xWebSite As String = ""
     Private xPatchVerdata As Boolean = False
-    Public xPatchs() As CPatch = Nothing
+    Private xPatchs() As CPatch = Nothing
     Private xUoCfgItems As New List(Of String)
     Private xShardFiles As FileInfo() = Nothing
 #End Region
