@@ -12,7 +12,7 @@ Public Class frmAjoutServeur
             Dim MyFileStream As FileStream
             Dim MyStreamReader As StreamReader
             Dim sLine As String
-            Dim nTest As Integer
+            Dim nCommentStart As Integer
             Dim nCharArray() As Char
             txtRepertoire.Text = MyDir.FullName
 
@@ -29,11 +29,11 @@ Public Class frmAjoutServeur
 
                 Do Until MyStreamReader.EndOfStream = True
                     sLine = MyStreamReader.ReadLine
-                    nCharArray = New Char() {CChar("#"), CChar(";")}
-                    nTest = sLine.IndexOfAny(nCharArray)
+                    nCharArray = New Char() {"#"c, ";"c}
+                    nCommentStart = sLine.IndexOfAny(nCharArray)
 
-                    If nTest >= 0 Then
-                        sLine = sLine.Substring(0, nTest)
+                    If nCommentStart >= 0 Then
+                        sLine = sLine.Substring(0, nCommentStart)
                     End If
 
                     If sLine.Trim <> "" Then
@@ -144,9 +144,9 @@ Public Class frmAjoutServeur
         Next
 
         For Each MyFolder As DirectoryInfo In SrcFolder.GetDirectories
-            Dim DestDIr2 As New DirectoryInfo(DestFolder.FullName & "\" & MyFolder.Name)
+            Dim DestSubFolder As New DirectoryInfo(DestFolder.FullName & "\" & MyFolder.Name)
 
-            CopyFolder(MyFolder, DestDIr2)
+            CopyFolder(MyFolder, DestSubFolder)
         Next
     End Sub
 End Class
