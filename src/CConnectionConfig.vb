@@ -60,7 +60,7 @@ End Property
 Public Function GetTempFolder() As DirectoryInfo
     Dim UO As New CUltimaOnlineClient
     If UO.Path Is Nothing Then Throw New Exception("Ultima Online is not installed properly.")
-    Return New DirectoryInfo(UO.Path.FullName & "\" & "Temp")
+    Return New DirectoryInfo(UO.Path.FullName & "\Temp")
 End Function
 
 End Class

@@ -20,7 +20,7 @@ Public Class CScript
 
         ' Example: "a.b = 5" gives name "a.b" and value "= 5". The first space or "=" ends the
         ' name, and other characters before it are dropped.
-        For Each c As Char In CType(line, Char())
+        For Each c As Char In line
             If (Char.IsLetter(c) OrElse Char.IsNumber(c) OrElse c = ".") AndAlso isName Then
                 name &= c.ToString()
             ElseIf (c = " " OrElse c = "=") AndAlso isName Then
