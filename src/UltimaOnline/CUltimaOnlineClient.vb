@@ -71,12 +71,9 @@ Public Class CUltimaOnlineClient
         End Get
     End Property
 
-    ''' <summary>
-    ''' Returns "True" or "False"; callers convert it back with CBool.
-    ''' </summary>
-    Public ReadOnly Property IsKingdomReborn() As String
+    Public ReadOnly Property IsKingdomReborn() As Boolean
         Get
-            Return CStr(xIsKingdomReborn)
+            Return xIsKingdomReborn
         End Get
     End Property
 
@@ -85,7 +82,7 @@ Public Class CUltimaOnlineClient
         Dim UORegSettings As RegistryKey
 
         If (Not Me.Is64Bit) Then
-            If (CBool(Me.IsKingdomReborn)) Then
+            If (Me.IsKingdomReborn) Then
                 ' CreateSubKey makes sure the key exists before it is opened for writing.
                 My.Computer.Registry.LocalMachine.CreateSubKey(UORegPath_KR_x86)
                 UORegSettings = My.Computer.Registry.LocalMachine.OpenSubKey(UORegPath_KR_x86, True)
@@ -94,7 +91,7 @@ Public Class CUltimaOnlineClient
                 UORegSettings = My.Computer.Registry.LocalMachine.OpenSubKey(UORegPath_UOML_x86, True)
             End If
         Else
-            If (CBool(Me.IsKingdomReborn)) Then
+            If (Me.IsKingdomReborn) Then
                 My.Computer.Registry.LocalMachine.CreateSubKey(UORegPath_KR_x64)
                 UORegSettings = My.Computer.Registry.LocalMachine.OpenSubKey(UORegPath_KR_x64, True)
             Else
