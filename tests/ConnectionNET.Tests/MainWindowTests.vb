@@ -95,7 +95,7 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
-    Public Sub QuitCloseTheWindow()
+    Public Sub QuitClosesTheWindow()
         Using Box As New Sandbox
             Sandbox.OnWindowThread(Sub()
                                        Dim Main As New frmMain
